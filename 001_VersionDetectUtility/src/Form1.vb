@@ -441,7 +441,7 @@ Public Class Form1
         Dim e1 As EventArgs
         Dim sender1 As Object
         Try
-            Dim ctlcollection As ControlCollection = Me.Controls
+            Dim ctlcollection As Control.ControlCollection = Me.Controls
 
             For i As Integer = ctlcollection.Count To 1 Step -1
                 ' Disposing a control removes it from Me.Controls, so the next control moves to
