@@ -407,7 +407,7 @@ namespace CS_Base
             return new string(retChar);
         }
         /// <summary>
-        /// Splits exportPath at its last backslash and creates fresh export option objects. It must
+        /// Splits exportPath at its last directory separator and creates fresh export option objects. It must
         /// run before ExportSelection, whose Configure methods write into these objects and read
         /// the split parts.
         /// </summary>
@@ -419,11 +419,11 @@ namespace CS_Base
             // ExportPath is a string containing the file path of the file
             // to be exported.
             ReversedPath = Reverse(exportPath);
-            // Searching the reversed string finds the last backslash. Example: "C:\out\rep.pdf"
-            // reversed has "\" at 7, so 14 - 7 = 7 characters give baseDirExportPath "C:\out\",
-            // with its trailing backslash, and baseDirFileName "rep.pdf". A path with no backslash
-            // gives -1 and Substring throws.
-            locateFileNameStart = ReversedPath.IndexOf("\\");
+            // Searching the reversed string finds the last directory separator ("\" on Windows, "/"
+            // on Unix). Example: "C:\out\rep.pdf" reversed has "\" at 7, so 14 - 7 = 7 characters give
+            // baseDirExportPath "C:\out\", with its trailing separator, and baseDirFileName "rep.pdf".
+            // A path with no separator gives -1 and Substring throws.
+            locateFileNameStart = ReversedPath.IndexOf(Path.DirectorySeparatorChar);
 
             // Separate the file name from the base directory of the file.
             exportPath = Reverse(ReversedPath);
@@ -945,6 +945,9 @@ namespace CS_Base
             this.ExportList.TabIndex = 0;
             this.ExportList.Click += new System.EventHandler(this.exportTypesList_Click);
             this.ExportList.TextChanged += new System.EventHandler(this.exportTypesList_TextChanged);
+            // Mono's drop-down list raises no TextChanged when its selection changes; the swap is
+            // idempotent, so running it on both events is harmless where both are raised.
+            this.ExportList.SelectedIndexChanged += new System.EventHandler(this.exportTypesList_TextChanged);
             //
             // OK
             //

@@ -21,6 +21,9 @@ namespace orAspWebRoot.Tcl
 
 
         private IntPtr mTclInterp = IntPtr.Zero;
+        // The log channels that Tcl_InitChannels opened for stdout and stderr.
+        private IntPtr mChannelOut = IntPtr.Zero;
+        private IntPtr mChannelErr = IntPtr.Zero;
         // Added to verify that the correct startup file is being sourced.
         private string mStartUpScriptReturnCode = "8157";
 
@@ -156,6 +159,10 @@ namespace orAspWebRoot.Tcl
 
             lock (mLockEval)
             {
+                // Tcl keeps its standard channels per thread, and requests come on any thread:
+                // point this thread's stdout and stderr at the log channels too.
+                if (mChannelOut != IntPtr.Zero) Tcl_Interface.Tcl_SetStdChannel(mChannelOut, 4);
+                if (mChannelErr != IntPtr.Zero) Tcl_Interface.Tcl_SetStdChannel(mChannelErr, 8);
                 int returnVal = Tcl_Interface.Tcl_Eval(mTclInterp, command);
                 result = Marshal.PtrToStringAnsi((IntPtr)Tcl_Interface.Tcl_GetStringResult(mTclInterp));
                 return returnVal;
@@ -222,7 +229,7 @@ namespace orAspWebRoot.Tcl
             string strChannelOut = Global.mLogDir + "/orwebstdout.txt";
             string strChannelErr = Global.mLogDir + "/orwebstderr.txt";
             IntPtr channelOut = Tcl_Interface.Tcl_OpenFileChannel(mTclInterp,
-            strChannelOut, "w+", 644);
+            strChannelOut, "w+", Convert.ToInt32("644", 8));
             if (channelOut != IntPtr.Zero)
             {
                 Tcl_Interface.Tcl_SetChannelOption((IntPtr)0, channelOut, "-blocking", "off");
@@ -231,6 +238,7 @@ namespace orAspWebRoot.Tcl
                 Tcl_Interface.Tcl_SetChannelOption((IntPtr)0, channelOut, "-encoding", "identity");
                 Tcl_Interface.Tcl_RegisterChannel(mTclInterp, channelOut);
                 Tcl_Interface.Tcl_SetStdChannel(channelOut, 4); // 4: TCL_STDOUT
+                mChannelOut = channelOut;
             }
             else
             {
@@ -241,7 +249,7 @@ namespace orAspWebRoot.Tcl
             }
 
             IntPtr channelErr = Tcl_Interface.Tcl_OpenFileChannel(mTclInterp,
-            strChannelErr, "w+", 644);
+            strChannelErr, "w+", Convert.ToInt32("644", 8));
             if (channelErr != IntPtr.Zero)
             {
                 Tcl_Interface.Tcl_SetChannelOption((IntPtr)0, channelErr, "-blocking", "off");
@@ -250,6 +258,7 @@ namespace orAspWebRoot.Tcl
                 Tcl_Interface.Tcl_SetChannelOption((IntPtr)0, channelErr, "-encoding", "identity");
                 Tcl_Interface.Tcl_RegisterChannel(mTclInterp, channelErr);
                 Tcl_Interface.Tcl_SetStdChannel(channelErr, 8); // 8: TCL_STDERR
+                mChannelErr = channelErr;
             }
             else
             {

@@ -1,0 +1,123 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using Xunit;
+
+namespace orAspWebRoot.Tests
+{
+    /// <summary>The application as the host joins it, with the shipped settings.</summary>
+    public class DefaultPageTests : IClassFixture<DefaultPageTests.Started>
+    {
+        public class Started
+        {
+            public readonly Site Site = new Site(new Dictionary<string, string>(), "1");
+
+            public Started()
+            {
+                // The first request starts the server, as a client's does.
+                string cookie = null;
+                Site.Host.Get(Tcl("expr 1 ;#"), ref cookie);
+            }
+        }
+
+        private readonly Site mSite;
+
+        public DefaultPageTests(Started started)
+        {
+            mSite = started.Site;
+        }
+
+        internal static string Tcl(string command)
+        {
+            return "methodLabel=executeTcl&methodParams=" + Uri.EscapeDataString(command);
+        }
+
+        [Fact]
+        public void ServerStartRunsTheStartupStepsAndLogsThem()
+        {
+            string cookie = null;
+            mSite.Host.Get(Tcl("puts {to the log} ;#"), ref cookie);
+            Assert.Equal(".", mSite.Host.Get(Tcl("file tail $::env(CDSROOT) ;#"), ref cookie));
+            Assert.Equal("1", mSite.Host.Get(Tcl("expr {[lsearch $::auto_path *orweb] >= 0} ;#"), ref cookie));
+
+            string log = mSite.Log("orserverlog.txt");
+            foreach (string step in new[] { "Creating Tcl_Interpreter", "Initializing Tcl: Return Code: 0", "Initializing Channels",
+                "Redfining Channels", "Setting Tcl Environment", "Setting Tcl AutoPath", "Setting Tcl Load Startup Script",
+                "The server startup script is correct" })
+                Assert.Contains("] orAspWebRoot: " + step, log);
+            Assert.True(mSite.LogHas("orwebstdout.txt", "to the log", 5));
+            Assert.True(File.Exists(Path.Combine(mSite.Root, "logs", "orwebstderr.txt")));
+        }
+
+        [Fact]
+        public void ExecuteTclAnswersTheResultWithTheSessionIdAppended()
+        {
+            string cookie = null;
+            string answer = mSite.Host.Get(Tcl("list a"), ref cookie);
+            Assert.Equal("a " + cookie.Split('=')[1], answer);
+            Assert.Equal("invalid command name \"nosuchcommand\"", mSite.Host.Get(Tcl("nosuchcommand"), ref cookie));
+        }
+
+        [Fact]
+        public void SessionStartAndEndReachTheStartupScript()
+        {
+            string first = null, second = null;
+            mSite.Host.Get(Tcl("expr 1 ;#"), ref first);
+            string sid = first.Split('=')[1];
+            Assert.Contains(sid, mSite.Host.Get(Tcl("set ::orSessions ;#"), ref first));
+            // The session times out after a minute idle; its end leaves the open sessions.
+            Assert.True(mSite.LogHas("orserverlog.txt", "Session ending for client with session id: " + sid, 240));
+            Assert.DoesNotContain(sid, mSite.Host.Get(Tcl("set ::orSessions ;#"), ref second));
+        }
+
+        [Fact]
+        public void FirstExecuteTclMapsTheSitesVirtualDirectories()
+        {
+            string cookie = null;
+            Assert.Equal("/ . /tclscripts tools/capture/tclscripts",
+                mSite.Host.Get(Tcl("lsort -stride 2 [array get ::orVirtualDirs] ;#"), ref cookie));
+        }
+
+        [Fact]
+        public void ExactRestrictedNameIsRefused()
+        {
+            int code;
+            string answer = mSite.Host.Tcl("_calrebexOrSessionEnd", out code);
+            Assert.Equal(1, code);
+            Assert.Equal("Attempting to call restricted command: _calrebexOrSessionEnd : Permission denied", answer);
+        }
+    }
+
+    public class ServerLifeTests
+    {
+        [Fact]
+        public void ServerEndCallsTheStartupScript()
+        {
+            Site site = new Site(new Dictionary<string, string>(), "20");
+            string cookie = null;
+            site.Host.Get(Tcl("expr 1 ;#"), ref cookie);
+            site.Host.End();
+            Assert.True(site.LogHas("orwebstdout.txt", "Server end, open sessions: " + cookie.Split('=')[1], 30));
+            Assert.Contains("[Important] orAspWebRoot: Server terminating", site.Log("orserverlog.txt"));
+        }
+
+        [Fact]
+        public void StartupScriptThatDoesNotValidateFailsEveryRequestAndLogsOnlyToItsLevel()
+        {
+            string bad = Path.Combine(Path.GetTempPath(), "orweb-bad-" + Guid.NewGuid().ToString("N") + ".tcl");
+            File.WriteAllText(bad, "proc _calrebexOrServerInit {} { return 1 }\n");
+            Site site = new Site(new Dictionary<string, string> { { "ORWEB_STARTUP_SERVERTCL", bad }, { "ORWEB_LOGLEVEL", "0" } }, "20");
+            string cookie = null;
+            Assert.Equal(" Server Init Failed. Error Code: 0x00F0F0", site.Host.Get(Tcl("expr 1 ;#"), ref cookie));
+            string log = site.Log("orserverlog.txt");
+            Assert.Contains("[Critical] orAspWebRoot: The server is missing the required initialization files and procedures", log);
+            Assert.DoesNotContain("[Important]", log);
+            File.Delete(bad);
+        }
+
+        private static string Tcl(string command)
+        {
+            return DefaultPageTests.Tcl(command);
+        }
+    }
+}

@@ -1,0 +1,1 @@
+<%@ Application Inherits="orAspWebRoot.Global" Language="C#" %>
