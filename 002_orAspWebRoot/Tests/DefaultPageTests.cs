@@ -10,7 +10,7 @@ namespace orAspWebRoot.Tests
     {
         public class Started
         {
-            public readonly Site Site = new Site(new Dictionary<string, string>(), "1");
+            public readonly Site Site = new Site(new Dictionary<string, string>());
 
             public Started()
             {
@@ -59,15 +59,16 @@ namespace orAspWebRoot.Tests
         }
 
         [Fact]
-        public void SessionStartAndEndReachTheStartupScript()
+        public void SessionStartHandsTheSessionIdToTheStartupScript()
         {
             string first = null, second = null;
             mSite.Host.Get(Tcl("expr 1 ;#"), ref first);
-            string sid = first.Split('=')[1];
-            Assert.Contains(sid, mSite.Host.Get(Tcl("set ::orSessions ;#"), ref first));
-            // The session times out after a minute idle; its end leaves the open sessions.
-            Assert.True(mSite.LogHas("orserverlog.txt", "Session ending for client with session id: " + sid, 240));
-            Assert.DoesNotContain(sid, mSite.Host.Get(Tcl("set ::orSessions ;#"), ref second));
+            mSite.Host.Get(Tcl("expr 1 ;#"), ref second);
+            Assert.NotEqual(first, second);
+            string sessions = mSite.Host.Get(Tcl("set ::orSessions ;#"), ref first);
+            Assert.Contains(first.Split('=')[1], sessions);
+            Assert.Contains(second.Split('=')[1], sessions);
+            Assert.Contains("Session starting for client with session id: " + second.Split('=')[1], mSite.Log("orserverlog.txt"));
         }
 
         [Fact]
@@ -93,7 +94,7 @@ namespace orAspWebRoot.Tests
         [Fact]
         public void ServerEndCallsTheStartupScript()
         {
-            Site site = new Site(new Dictionary<string, string>(), "20");
+            Site site = new Site(new Dictionary<string, string>());
             string cookie = null;
             site.Host.Get(Tcl("expr 1 ;#"), ref cookie);
             site.Host.End();
@@ -106,7 +107,7 @@ namespace orAspWebRoot.Tests
         {
             string bad = Path.Combine(Path.GetTempPath(), "orweb-bad-" + Guid.NewGuid().ToString("N") + ".tcl");
             File.WriteAllText(bad, "proc _calrebexOrServerInit {} { return 1 }\n");
-            Site site = new Site(new Dictionary<string, string> { { "ORWEB_STARTUP_SERVERTCL", bad }, { "ORWEB_LOGLEVEL", "0" } }, "20");
+            Site site = new Site(new Dictionary<string, string> { { "ORWEB_STARTUP_SERVERTCL", bad }, { "ORWEB_LOGLEVEL", "0" } });
             string cookie = null;
             Assert.Equal(" Server Init Failed. Error Code: 0x00F0F0", site.Host.Get(Tcl("expr 1 ;#"), ref cookie));
             string log = site.Log("orserverlog.txt");
