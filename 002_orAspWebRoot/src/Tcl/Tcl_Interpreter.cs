@@ -117,7 +117,7 @@ namespace orAspWebRoot.Tcl
             string strCommand = "lappend ::auto_path ";
             strCommand += "[ file normalize {";
             strCommand += tclCodeDir;
-            strCommand += " }]\n";
+            strCommand += "}]\n";
 
 
             string strCommand1 = "set lDirs [glob -type d [file normalize {";
