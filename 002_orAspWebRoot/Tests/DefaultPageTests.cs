@@ -38,7 +38,7 @@ namespace orAspWebRoot.Tests
             string cookie = null;
             mSite.Host.Get(Tcl("puts {to the log} ;#"), ref cookie);
             Assert.Equal(".", mSite.Host.Get(Tcl("file tail $::env(CDSROOT) ;#"), ref cookie));
-            Assert.Equal("1 1", mSite.Host.Get(Tcl("list [expr {[lsearch -exact $::auto_path [file normalize $::env(CDSROOT)/tools/capture/tclscripts]] >= 0}] [expr {[lsearch $::auto_path *orweb] >= 0}] ;#"), ref cookie));
+            Assert.Equal("1 1", mSite.Host.Get(Tcl("list [expr {[lsearch -exact $::auto_path [file normalize {" + mSite.Root + "/tools/capture/tclscripts}]] >= 0}] [expr {[lsearch $::auto_path *orweb] >= 0}] ;#"), ref cookie));
 
             string log = mSite.Log("orserverlog.txt");
             foreach (string step in new[] { "Creating Tcl_Interpreter", "Initializing Tcl: Return Code: 0", "Initializing Channels",
