@@ -10,7 +10,7 @@ namespace orAspWebRoot.Tests
     {
         public class Started
         {
-            public readonly Site Site = new Site(new Dictionary<string, string>());
+            public readonly Site Site = new Site(new Dictionary<string, string>(), "1");
 
             public Started()
             {
@@ -59,16 +59,17 @@ namespace orAspWebRoot.Tests
         }
 
         [Fact]
-        public void SessionStartHandsTheSessionIdToTheStartupScript()
+        public void SessionStartAndEndReachTheStartupScript()
         {
             string first = null, second = null;
             mSite.Host.Get(Tcl("expr 1 ;#"), ref first);
-            mSite.Host.Get(Tcl("expr 1 ;#"), ref second);
-            Assert.NotEqual(first, second);
-            string sessions = mSite.Host.Get(Tcl("set ::orSessions ;#"), ref first);
-            Assert.Contains(first.Split('=')[1], sessions);
+            string sid = first.Split('=')[1];
+            Assert.Contains(sid, mSite.Host.Get(Tcl("set ::orSessions ;#"), ref first));
+            // The site's sessions time out after a minute idle; an ended one leaves the open sessions.
+            Assert.True(mSite.LogHas("orserverlog.txt", "Session ending for client with session id: " + sid, 150));
+            string sessions = mSite.Host.Get(Tcl("set ::orSessions ;#"), ref second);
+            Assert.DoesNotContain(sid, sessions);
             Assert.Contains(second.Split('=')[1], sessions);
-            Assert.Contains("Session starting for client with session id: " + second.Split('=')[1], mSite.Log("orserverlog.txt"));
         }
 
         [Fact]
@@ -94,7 +95,7 @@ namespace orAspWebRoot.Tests
         [Fact]
         public void ServerEndCallsTheStartupScript()
         {
-            Site site = new Site(new Dictionary<string, string>());
+            Site site = new Site(new Dictionary<string, string>(), "20");
             string cookie = null;
             site.Host.Get(Tcl("expr 1 ;#"), ref cookie);
             site.Host.End();
@@ -107,7 +108,7 @@ namespace orAspWebRoot.Tests
         {
             string bad = Path.Combine(Path.GetTempPath(), "orweb-bad-" + Guid.NewGuid().ToString("N") + ".tcl");
             File.WriteAllText(bad, "proc _calrebexOrServerInit {} { return 1 }\n");
-            Site site = new Site(new Dictionary<string, string> { { "ORWEB_STARTUP_SERVERTCL", bad }, { "ORWEB_LOGLEVEL", "0" } });
+            Site site = new Site(new Dictionary<string, string> { { "ORWEB_STARTUP_SERVERTCL", bad }, { "ORWEB_LOGLEVEL", "0" } }, "20");
             string cookie = null;
             Assert.Equal(" Server Init Failed. Error Code: 0x00F0F0", site.Host.Get(Tcl("expr 1 ;#"), ref cookie));
             string log = site.Log("orserverlog.txt");

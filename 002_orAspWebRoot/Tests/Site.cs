@@ -17,7 +17,7 @@ namespace orAspWebRoot.Tests
         public readonly string Root;
         public readonly Host Host;
 
-        public Site(IDictionary<string, string> settings)
+        public Site(IDictionary<string, string> settings, string sessionTimeout)
         {
             string src = AppDomain.CurrentDomain.BaseDirectory;
             while (!File.Exists(Path.Combine(src, "src", "Web.config")))
@@ -38,6 +38,7 @@ namespace orAspWebRoot.Tests
                     value = Path.Combine(Root, value);
                 add.SetAttribute("value", value);
             }
+            ((XmlElement)config.SelectSingleNode("//sessionState")).SetAttribute("timeout", sessionTimeout);
             config.Save(Path.Combine(Root, "Web.config"));
 
             Host = (Host)ApplicationHost.CreateApplicationHost(typeof(Host), "/", Root);
