@@ -97,7 +97,7 @@ namespace orAspWebRoot.Tests
         {
             Site site = new Site(new Dictionary<string, string>(), "20");
             string cookie = null;
-            site.Host.Get(Tcl("expr 1 ;#"), ref cookie);
+            site.Host.Get(DefaultPageTests.Tcl("expr 1 ;#"), ref cookie);
             site.Host.End();
             Assert.True(site.LogHas("orwebstdout.txt", "Server end, open sessions: " + cookie.Split('=')[1], 30));
             Assert.Contains("[Important] orAspWebRoot: Server terminating", site.Log("orserverlog.txt"));
@@ -110,16 +110,11 @@ namespace orAspWebRoot.Tests
             File.WriteAllText(bad, "proc _calrebexOrServerInit {} { return 1 }\n");
             Site site = new Site(new Dictionary<string, string> { { "ORWEB_STARTUP_SERVERTCL", bad }, { "ORWEB_LOGLEVEL", "0" } }, "20");
             string cookie = null;
-            Assert.Equal(" Server Init Failed. Error Code: 0x00F0F0", site.Host.Get(Tcl("expr 1 ;#"), ref cookie));
+            Assert.Equal(" Server Init Failed. Error Code: 0x00F0F0", site.Host.Get(DefaultPageTests.Tcl("expr 1 ;#"), ref cookie));
             string log = site.Log("orserverlog.txt");
             Assert.Contains("[Critical] orAspWebRoot: The server is missing the required initialization files and procedures", log);
             Assert.DoesNotContain("[Important]", log);
             File.Delete(bad);
-        }
-
-        private static string Tcl(string command)
-        {
-            return DefaultPageTests.Tcl(command);
         }
     }
 }
