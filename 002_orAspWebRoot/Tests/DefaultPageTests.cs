@@ -83,10 +83,12 @@ namespace orAspWebRoot.Tests
         [Fact]
         public void ExactRestrictedNameIsRefused()
         {
-            int code;
-            string answer = mSite.Host.Tcl("_calrebexOrSessionEnd", out code);
-            Assert.Equal(1, code);
-            Assert.Equal("Attempting to call restricted command: _calrebexOrSessionEnd : Permission denied", answer);
+            string cookie = null;
+            mSite.Host.Get(Tcl("expr 1 ;#"), ref cookie);
+            string sid = cookie.Split('=')[1];
+            Assert.Equal("Attempting to call restricted command: _calrebexOrSessionEnd " + sid + " : Permission denied",
+                mSite.Host.Get(Tcl("_calrebexOrSessionEnd"), ref cookie));
+            Assert.Contains(sid, mSite.Host.Get(Tcl("set ::orSessions ;#"), ref cookie));
         }
     }
 

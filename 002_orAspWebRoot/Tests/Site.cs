@@ -96,13 +96,6 @@ namespace orAspWebRoot.Tests
             return output.ToString();
         }
 
-        public string Tcl(string command, out int code)
-        {
-            string result = "";
-            code = orAspWebRoot.Tcl.Tcl_Interpreter.GetInterpreter().Tcl_EvalPermitted(command, ref result);
-            return result;
-        }
-
         public void End()
         {
             HttpRuntime.UnloadAppDomain();

@@ -178,7 +178,7 @@ namespace orAspWebRoot.Tcl
             // verify it is not a forbidden command
             foreach (string restrictedAPI in Global.mRestrictedAPIArray)
             {
-                if (string.Compare(restrictedAPI, command, true) == 0)
+                if (string.Compare(restrictedAPI, command.TrimStart().Split((char[])null, 2)[0], true) == 0)
                 {
                     result = "Attempting to call restricted command: "
                      + command + " : Permission denied";
