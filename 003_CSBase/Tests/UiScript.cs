@@ -82,21 +82,17 @@ namespace CS_Base.Tests
             return All(parent).OfType<T>().First(c => c.Name == name);
         }
 
-        /// <summary>The open message box's text, which Mono's message box keeps in a field of its own.</summary>
-        public static string MessageText()
-        {
-            Form box = OpenNamed("MessageBoxForm");
-            return box == null ? null : (string)box.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(box);
-        }
-
-        /// <summary>Notes the open message box's text and closes it; false while there is none.</summary>
+        /// <summary>
+        /// Notes the open message box's text, which Mono's message box keeps in a field of its own,
+        /// and closes it; false while there is none.
+        /// </summary>
         public static bool CloseMessage(List<string> seen)
         {
-            string text = MessageText();
-            if (text == null)
+            Form box = OpenNamed("MessageBoxForm");
+            if (box == null)
                 return false;
-            seen.Add(text);
-            OpenNamed("MessageBoxForm").Close();
+            seen.Add((string)box.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(box));
+            box.Close();
             return true;
         }
 
