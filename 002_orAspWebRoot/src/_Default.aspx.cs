@@ -27,10 +27,10 @@ namespace orAspWebRoot
         if (Global.mIsStartupScriptInitCorrect == 0)
         {
             string resultString = " Server Init Failed. Error Code: 0x00F0F0";
+            Logger.Log(Logger.LogSeverity.Critical, "Request received on server without proper server initialization from client: " + Session.SessionID);
+
             HttpContext.Current.Response.Write(resultString);
             HttpContext.Current.Response.End();
-
-            Logger.Log(Logger.LogSeverity.Critical, "Request received on server without proper server initialization from client: " + Session.SessionID);
             return;
         }
 
@@ -53,8 +53,8 @@ namespace orAspWebRoot
             // instance of Tcl_Interpreter.
             interpreter = Tcl_Interpreter.GetInterpreter();
 
-            methodParam = methodParam + " " + Session.SessionID;
-            interpreter.Tcl_EvalPermitted(methodParam, ref tclResult);
+            // One command, its words as the client gave them, with the session id as its last word.
+            interpreter.Tcl_EvalListPermitted(methodParam, Session.SessionID, ref tclResult);
 
             HttpContext.Current.Response.Write(tclResult);
             HttpContext.Current.Response.End();

@@ -26,6 +26,8 @@ namespace orAspWebRoot.Tcl
 			"Regular",
 			"Trivial"
 };
+        // Requests log from many threads at once, and all write to the one file.
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         public static void Log(Logger.LogSeverity lSeverity, string lLog)
         {
             // If this is the first time we're getting hit, then create 

@@ -18,13 +18,15 @@ namespace orAspWebRoot.Tcl
         [DllImport("tcl84.dll", CallingConvention = CallingConvention.Cdecl)]
         public static extern IntPtr Tcl_GetObjResult(IntPtr interp);
         [DllImport("tcl84.dll", CallingConvention = CallingConvention.Cdecl)]
-        public static extern String Tcl_GetStringFromObj(IntPtr tclObj, IntPtr length);
+        public static extern unsafe char* Tcl_GetStringFromObj(IntPtr tclObj, IntPtr length);
         [DllImport("tcl84.dll", CallingConvention = CallingConvention.Cdecl)]
         public static extern IntPtr Tcl_OpenFileChannel(IntPtr interp, string filename,
             string mode, int permissions);
         [DllImport("tcl84.dll", CallingConvention = CallingConvention.Cdecl)]
-        public static extern String Tcl_SetChannelOption(IntPtr interp, IntPtr channel,
+        public static extern int Tcl_SetChannelOption(IntPtr interp, IntPtr channel,
             string option, string value);
+        [DllImport("tcl84.dll", CallingConvention = CallingConvention.Cdecl)]
+        public static extern IntPtr Tcl_SetVar(IntPtr interp, string varName, string newValue, int flags);
         [DllImport("tcl84.dll", CallingConvention = CallingConvention.Cdecl)]
         public static extern void Tcl_SetStdChannel(IntPtr channel, int type);
         [DllImport("tcl84.dll", CallingConvention = CallingConvention.Cdecl)]

@@ -139,8 +139,8 @@ namespace orAspWebRoot.Tcl
             string lFile = Global.mStartupScript;
             if (lFile == "")
                 return "";
-            string strCommand = "source ";
-            strCommand += lFile;
+            string strCommand = "source {";
+            strCommand += lFile + "}";
 
             string strResult = "";
             Tcl_EvalPermitted(strCommand, ref strResult);
@@ -164,7 +164,11 @@ namespace orAspWebRoot.Tcl
                 if (mChannelOut != IntPtr.Zero) Tcl_Interface.Tcl_SetStdChannel(mChannelOut, 4);
                 if (mChannelErr != IntPtr.Zero) Tcl_Interface.Tcl_SetStdChannel(mChannelErr, 8);
                 int returnVal = Tcl_Interface.Tcl_Eval(mTclInterp, command);
-                result = Marshal.PtrToStringAnsi((IntPtr)Tcl_Interface.Tcl_GetStringResult(mTclInterp));
+                // Tcl's strings are UTF-8.
+                sbyte* lResult = (sbyte*)Tcl_Interface.Tcl_GetStringResult(mTclInterp);
+                int lLength = 0;
+                while (lResult[lLength] != 0) lLength++;
+                result = new string(lResult, 0, lLength, System.Text.Encoding.UTF8);
                 return returnVal;
             }
         }
@@ -200,6 +204,23 @@ namespace orAspWebRoot.Tcl
                  + command + " Error Result: " + result);
             }
             return lReturnVal;
+        }
+
+        // For evaluating a client's command as one command whose words are taken as they are:
+        // the command is read as a Tcl list, and lastWord is appended to it as a word of its own.
+        public int Tcl_EvalListPermitted(string command, string lastWord, ref string result)
+        {
+            string lCommand = "";
+            lock (mLockEval)
+            {
+                Tcl_Interface.Tcl_SetVar(mTclInterp, "::orClientCommand", command ?? "", 0);
+                if (Tcl_Eval("linsert $::orClientCommand end {" + lastWord + "}", ref lCommand) != 0)
+                {
+                    result = lCommand;
+                    return 1;
+                }
+            }
+            return Tcl_EvalPermitted(lCommand, ref result);
         }
 
         // For evaluating only restricted commands on the server by the server.

@@ -1,7 +1,7 @@
 # Server startup script of orAspWebRoot, sourced by the server's Tcl interpreter at start.
 # Open sessions and the virtual directory map are kept in globals that a client's command can
-# read; the server appends the session id to every client command, so end it with ";#", as in
-# methodParams "set ::orSessions ;#" or "array get ::orVirtualDirs ;#".
+# read; the server runs a client's command as one command, with the session id as its last word,
+# as in methodParams "apply {sid {set ::orSessions}}" or "apply {sid {array get ::orVirtualDirs}}".
 
 set ::orSessions {}
 array set ::orVirtualDirs {}
