@@ -32,10 +32,10 @@ namespace CS_Base.Tests
                 "parameter A",
                 "default 1",
                 "default 2",
+                "parameter C",
                 "parameter B",
                 "range 5 9",
                 "default x",
-                "parameter C",
             });
             Assert.True(mForm.OpenCrystalTemplate(report));
         }
@@ -86,13 +86,13 @@ namespace CS_Base.Tests
         }
 
         [Fact]
-        public void PrintAppliesTheLogonAndDefaultsByPositionSkippingRanges()
+        public void PrintAppliesTheLogonAndEachFieldsFirstDiscreteDefault()
         {
             Assert.True(mForm.ConfigureCrystalReports("salesdb", "ann", "secret"));
             string printed = Printed();
             Assert.Contains("Table Orders (sales.dbo.Orders)", printed);
             Assert.Equal(2, printed.Split(new[] { "Logon: server salesdb, user ann" }, StringSplitOptions.None).Length - 1);
-            Assert.Contains("Parameter A = 1" + Environment.NewLine + "Parameter B = 2" + Environment.NewLine + "Parameter C = x", printed);
+            Assert.Contains("Parameter A = 1" + Environment.NewLine + "Parameter C = " + Environment.NewLine + "Parameter B = x", printed);
         }
 
         [Fact]
@@ -120,7 +120,7 @@ namespace CS_Base.Tests
             });
             Assert.Equal("Orders preview", title);
             Assert.StartsWith("Orders\r\nTable Customers (sales.dbo.Customers)", shown);
-            Assert.Contains("Parameter A = 1\r\nParameter B = 2", shown);
+            Assert.Contains("Parameter A = 1\r\nParameter C = \r\nParameter B = x", shown);
         }
 
         private void Export(params Func<Form1, bool>[] steps)
@@ -168,6 +168,22 @@ namespace CS_Base.Tests
             string written = File.ReadAllText(pathShown[1]);
             Assert.StartsWith("Format: Text" + Environment.NewLine + "Orders", written);
             Assert.Contains("Parameter A = 1", written);
+        }
+
+        [Fact]
+        public void ExportFailureIsShownInAMessageBox()
+        {
+            // The destination name is taken by a folder, so the file cannot be written.
+            Directory.CreateDirectory(Path.Combine(mDir, "orders.txt"));
+            List<string> seen = new List<string>();
+            Export(
+                dialog => Click(dialog, "Browse"),
+                dialog => UiScript.SaveAs(Path.Combine(mDir, "orders.pdf")),
+                dialog => Choose(dialog, "Text"),
+                dialog => Click(dialog, "OK"),
+                dialog => UiScript.CloseMessage(seen));
+            Assert.Single(seen);
+            Assert.Contains("orders.txt", seen[0]);
         }
 
         [Fact]

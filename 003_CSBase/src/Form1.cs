@@ -529,7 +529,7 @@ namespace CS_Base
         /// <summary>
         /// For NoFormat or an unmapped format only the message is shown, and the dialog stays open
         /// for another choice. Otherwise the form is disposed after the export attempt, whether or
-        /// not Export threw, and an exception is not reported.
+        /// not Export threw; a failure is shown in a message box first.
         /// </summary>
         private void ExportCompletion()
         {
@@ -548,8 +548,9 @@ namespace CS_Base
                     System.Windows.Forms.MessageBox.Show("Export completed successfully");
                 }
 
-                catch (System.Exception)
+                catch (System.Exception ex)
                 {
+                    MessageBox.Show(ex.ToString());
                 }
 
                 this.Dispose();
@@ -558,9 +559,9 @@ namespace CS_Base
             selectedNoFormat = false;
         }
         /// <summary>
-        /// Collects the discrete default values of every parameter field, in field order, as
-        /// strings in one flat list. Range defaults are skipped, and a field without defaults adds
-        /// nothing.
+        /// Collects one default value a parameter field, in field order, as strings in one list:
+        /// the field's first discrete default, or an empty string for a field without one. Range
+        /// defaults are skipped.
         /// </summary>
         private System.Collections.ArrayList GetDefaultValuesFromParameterFields()
         {
@@ -578,15 +579,19 @@ namespace CS_Base
                 //iterate through all of the parameterFieldDefinition's default values (if it has any, that is)
                 CrystalDecisions.Shared.ParameterValues defaultParamValues = paramFieldDefinition.DefaultValues;
 
+                // One value a field, as SetCurrentValuesForParameterFields applies them by position.
+                int fieldStart = paramValues.Count;
                 foreach (CrystalDecisions.Shared.ParameterValue defaultParamValue in defaultParamValues)
                 {
                     //we want a discrete value, not a range.
-                    if (!defaultParamValue.IsRange)
+                    if (!defaultParamValue.IsRange && paramValues.Count == fieldStart)
                     {
                         CrystalDecisions.Shared.ParameterDiscreteValue defaultParamDiscreteValue = (CrystalDecisions.Shared.ParameterDiscreteValue)defaultParamValue;
                         paramValues.Add(defaultParamDiscreteValue.Value.ToString());
                     }
                 }
+                if (paramValues.Count == fieldStart)
+                    paramValues.Add(DBNull.Value.ToString());
 
             }
 
@@ -596,9 +601,8 @@ namespace CS_Base
         /// <summary>
         /// Applies m_parameters to the report's parameter fields strictly by position, one value
         /// per field, removing each value as it is used. m_parameters must be filled first; every
-        /// caller assigns it just before. Because GetDefaultValuesFromParameterFields flattens all
-        /// defaults of all fields, a field with several defaults shifts the rest: fields A with
-        /// defaults "1" and "2" and B with "x" give A = "1" and B = "2".
+        /// caller assigns it just before. GetDefaultValuesFromParameterFields gives one value a
+        /// field: fields A with defaults "1" and "2" and B with "x" give A = "1" and B = "x".
         /// </summary>
         private void SetCurrentValuesForParameterFields()
         {
@@ -804,11 +808,10 @@ namespace CS_Base
             if (DialogResult.OK == saveFileDialog.ShowDialog())
             {
                 this.ExportPathText.Text = saveFileDialog.FileName;
-                // Setting ExportList.Text may raise TextChanged while exportPath still holds the
-                // previous path. exportPath is assigned last, so it ends as the file the user
-                // picked.
-                this.ExportList.Text = GetFilterString(saveFileDialog.FilterIndex);
+                // Setting ExportList.Text may raise TextChanged, which rewrites the box from
+                // exportPath, so exportPath must hold the picked file first.
                 exportPath = saveFileDialog.FileName;
+                this.ExportList.Text = GetFilterString(saveFileDialog.FilterIndex);
             }
         }
 
