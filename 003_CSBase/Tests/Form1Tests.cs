@@ -170,18 +170,25 @@ namespace CS_Base.Tests
             Assert.Contains("Parameter A = 1", written);
         }
 
+        /// <summary>Browses to path, chooses format, presses OK and returns the message shown.</summary>
+        private List<string> ExportAs(string path, string format)
+        {
+            List<string> seen = new List<string>();
+            Export(
+                dialog => Click(dialog, "Browse"),
+                dialog => UiScript.SaveAs(path),
+                dialog => Choose(dialog, format),
+                dialog => Click(dialog, "OK"),
+                dialog => UiScript.CloseMessage(seen));
+            return seen;
+        }
+
         [Fact]
         public void ExportFailureIsShownInAMessageBox()
         {
             // The destination name is taken by a folder, so the file cannot be written.
             Directory.CreateDirectory(Path.Combine(mDir, "orders.txt"));
-            List<string> seen = new List<string>();
-            Export(
-                dialog => Click(dialog, "Browse"),
-                dialog => UiScript.SaveAs(Path.Combine(mDir, "orders.pdf")),
-                dialog => Choose(dialog, "Text"),
-                dialog => Click(dialog, "OK"),
-                dialog => UiScript.CloseMessage(seen));
+            List<string> seen = ExportAs(Path.Combine(mDir, "orders.pdf"), "Text");
             Assert.Single(seen);
             Assert.Contains("orders.txt", seen[0]);
         }
@@ -189,14 +196,7 @@ namespace CS_Base.Tests
         [Fact]
         public void HtmlExportGoesIntoItsFolderBesideTheFile()
         {
-            List<string> seen = new List<string>();
-            Export(
-                dialog => Click(dialog, "Browse"),
-                dialog => UiScript.SaveAs(Path.Combine(mDir, "orders.pdf")),
-                dialog => Choose(dialog, "HTML40"),
-                dialog => Click(dialog, "OK"),
-                dialog => UiScript.CloseMessage(seen));
-            Assert.Equal(new[] { "Export completed successfully" }, seen);
+            Assert.Equal(new[] { "Export completed successfully" }, ExportAs(Path.Combine(mDir, "orders.pdf"), "HTML40"));
             Assert.Contains("<pre>Orders", File.ReadAllText(Path.Combine(mDir, "Html40Folder", "orders.htm")));
         }
 

@@ -584,10 +584,11 @@ namespace CS_Base
                 foreach (CrystalDecisions.Shared.ParameterValue defaultParamValue in defaultParamValues)
                 {
                     //we want a discrete value, not a range.
-                    if (!defaultParamValue.IsRange && paramValues.Count == fieldStart)
+                    if (!defaultParamValue.IsRange)
                     {
                         CrystalDecisions.Shared.ParameterDiscreteValue defaultParamDiscreteValue = (CrystalDecisions.Shared.ParameterDiscreteValue)defaultParamValue;
                         paramValues.Add(defaultParamDiscreteValue.Value.ToString());
+                        break;
                     }
                 }
                 if (paramValues.Count == fieldStart)
