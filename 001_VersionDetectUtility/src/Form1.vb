@@ -25,10 +25,10 @@ Public Class Form1
         ' use slots 0–7, and any extra probe must stay within that range.
         Dim RelNo(SPBNo) As Single
         Dim DispArray(SPBNo), InstallMode(SPBNo), DetectOSArch As String
-        Dim OSArchMaxMemory As Integer
+        Dim ProbeSlot As Integer
 
         ' This is the slot index for the current probe. Each block uses it and then adds one.
-        OSArchMaxMemory = 0  '  Maxmemory is set to 0 which means its not initialized
+        ProbeSlot = 0
         ' It is reset here because Refresh calls this method again on the same form.
         InstalledRel = 0
 
@@ -55,15 +55,15 @@ Public Class Form1
 
         End If
 
-        RelNo(OSArchMaxMemory) = 16.2
+        RelNo(ProbeSlot) = 16.2
         ' GetValue returns Nothing when the key or value is missing. VB string comparison treats
         ' Nothing as "", so a missing or empty DisplayVersion both count as not installed, and
         ' this slot stays unset.
         If UninstallADSKValue <> "" Then
-            DispArray(OSArchMaxMemory) = UninstallADSKValue
+            DispArray(ProbeSlot) = UninstallADSKValue
             ' Only HKLM is checked for this release and the next, so these two are always shown as
             ' All Users.
-            InstallMode(OSArchMaxMemory) = "All Users"
+            InstallMode(ProbeSlot) = "All Users"
             If DetectOSArch = "x86" Then
                 UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Microsoft\Windows\CurrentVersion\Uninstall\{4A9D83F9-47C1-45EA-817A-3093F3AC61FE}", "DisplayName", Nothing)
             Else
@@ -72,14 +72,14 @@ Public Class Form1
             End If
             ' CreateLable places the row from the current InstalledRel, so it must be called
             ' before the increment. Otherwise the first release would land one row down.
-            CreateLable(RelNo, OSArchMaxMemory, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
+            CreateLable(RelNo, ProbeSlot, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
 
             InstalledRel = InstalledRel + 1
 
         End If
         ' The slot index advances for every probe, found or not, while InstalledRel advances only
         ' for found releases. Slot and screen row therefore differ once any release is missing.
-        OSArchMaxMemory = OSArchMaxMemory + 1
+        ProbeSlot = ProbeSlot + 1
 
         ' Read Cadence SPB 16.2 Update 6 Release Contents ( Uninstall {64D24684-9E7E-4876-B5E5-1E134996988D} )
         ' ii) Inside HKEY_LOCAL_MACHINE Registry key.
@@ -94,20 +94,20 @@ Public Class Form1
 
         End If
 
-        RelNo(OSArchMaxMemory) = 16.3
+        RelNo(ProbeSlot) = 16.3
         If UninstallADSK16_2 <> "" Then
-            DispArray(OSArchMaxMemory) = UninstallADSK16_2
-            InstallMode(OSArchMaxMemory) = "All Users"
+            DispArray(ProbeSlot) = UninstallADSK16_2
+            InstallMode(ProbeSlot) = "All Users"
 
             If DetectOSArch = "x86" Then
                 UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Microsoft\Windows\CurrentVersion\Uninstall\{64D24684-9E7E-4876-B5E5-1E134996988D}", "DisplayName", Nothing)
             Else
                 UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall\{64D24684-9E7E-4876-B5E5-1E134996988D}", "DisplayName", Nothing)
             End If
-            CreateLable(RelNo, OSArchMaxMemory, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
+            CreateLable(RelNo, ProbeSlot, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
             InstalledRel = InstalledRel + 1
         End If
-        OSArchMaxMemory = OSArchMaxMemory + 1
+        ProbeSlot = ProbeSlot + 1
 
         ' Read Cadence SPB 16.3 Release Contents ( {35E8CBC7-B96E-4BF1-A93D-7631688B219B} )
         ' i) Inside HKEY_CURRENT_USER Registry key.
@@ -122,30 +122,30 @@ Public Class Form1
             UninstallADSK16_3WoW64 = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall\{35E8CBC7-B96E-4BF1-A93D-7631688B219B}", "DisplayVersion", Nothing)
         End If
 
-        RelNo(OSArchMaxMemory) = 16.4
+        RelNo(ProbeSlot) = 16.4
         ' The per-user entry wins. If HKCU has a version, the HKLM entry for the same release is
         ' not shown even when present, so each release gives at most one row.
         If UninstallADSK16_3 <> "" Then
-            DispArray(OSArchMaxMemory) = UninstallADSK16_3
-            InstallMode(OSArchMaxMemory) = "Per-User"
+            DispArray(ProbeSlot) = UninstallADSK16_3
+            InstallMode(ProbeSlot) = "Per-User"
             ' DisplayName is read from the same hive and key as the version, so the name matches
             ' the version and mode on its row.
             UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Windows\CurrentVersion\Uninstall\{35E8CBC7-B96E-4BF1-A93D-7631688B219B}", "DisplayName", Nothing)
 
-            CreateLable(RelNo, OSArchMaxMemory, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
+            CreateLable(RelNo, ProbeSlot, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
             InstalledRel = InstalledRel + 1
         ElseIf UninstallADSK16_3WoW64 <> "" Then
-            DispArray(OSArchMaxMemory) = UninstallADSK16_3WoW64
-            InstallMode(OSArchMaxMemory) = "All Users"
+            DispArray(ProbeSlot) = UninstallADSK16_3WoW64
+            InstallMode(ProbeSlot) = "All Users"
             If DetectOSArch = "x86" Then
                 UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Microsoft\Windows\CurrentVersion\Uninstall\{35E8CBC7-B96E-4BF1-A93D-7631688B219B}", "DisplayName", Nothing)
             Else
                 UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall\{35E8CBC7-B96E-4BF1-A93D-7631688B219B}", "DisplayName", Nothing)
             End If
-            CreateLable(RelNo, OSArchMaxMemory, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
+            CreateLable(RelNo, ProbeSlot, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
             InstalledRel = InstalledRel + 1
         End If
-        OSArchMaxMemory = OSArchMaxMemory + 1
+        ProbeSlot = ProbeSlot + 1
 
 
         ' Read Cadence SPB 16.4 Release Contents ( UninstallValue {1EC43839-8D5F-4576-A0E3-30CEFD208A04} )
@@ -161,23 +161,23 @@ Public Class Form1
 
         RelNo(0) = 16.5
         If UninstallADSK16_4 <> "" Then
-            DispArray(OSArchMaxMemory) = UninstallADSK16_4
-            InstallMode(OSArchMaxMemory) = "Per-User"
+            DispArray(ProbeSlot) = UninstallADSK16_4
+            InstallMode(ProbeSlot) = "Per-User"
             UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Windows\CurrentVersion\Uninstall\{1EC43839-8D5F-4576-A0E3-30CEFD208A04}", "DisplayName", Nothing)
-            CreateLable(RelNo, OSArchMaxMemory, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
+            CreateLable(RelNo, ProbeSlot, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
             InstalledRel = InstalledRel + 1
         ElseIf UninstallADSK16_4WoW64 <> "" Then
-            DispArray(OSArchMaxMemory) = UninstallADSK16_4WoW64
-            InstallMode(OSArchMaxMemory) = "All Users"
+            DispArray(ProbeSlot) = UninstallADSK16_4WoW64
+            InstallMode(ProbeSlot) = "All Users"
             If DetectOSArch = "x86" Then
                 UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Microsoft\Windows\CurrentVersion\Uninstall\{1EC43839-8D5F-4576-A0E3-30CEFD208A04}", "DisplayName", Nothing)
             Else
                 UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall\{1EC43839-8D5F-4576-A0E3-30CEFD208A04}", "DisplayName", Nothing)
             End If
-            CreateLable(RelNo, OSArchMaxMemory, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
+            CreateLable(RelNo, ProbeSlot, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
             InstalledRel = InstalledRel + 1
         End If
-        OSArchMaxMemory = OSArchMaxMemory + 1
+        ProbeSlot = ProbeSlot + 1
 
         ' Read Cadence SPB 16.5 Release Contents (  {4CA5F148-A11D-4D37-A2D3-CCFC671F113C} )
         ' i) Inside HKEY_CURRENT_USER Registry key.
@@ -193,23 +193,23 @@ Public Class Form1
 
         RelNo(1) = 16.6
         If UninstallADSK16_5 <> "" Then
-            DispArray(OSArchMaxMemory) = UninstallADSK16_5
-            InstallMode(OSArchMaxMemory) = "Per-User"
+            DispArray(ProbeSlot) = UninstallADSK16_5
+            InstallMode(ProbeSlot) = "Per-User"
             UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Windows\CurrentVersion\Uninstall\{4CA5F148-A11D-4D37-A2D3-CCFC671F113C}", "DisplayName", Nothing)
-            CreateLable(RelNo, OSArchMaxMemory, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
+            CreateLable(RelNo, ProbeSlot, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
             InstalledRel = InstalledRel + 1
         ElseIf UninstallADSK16_5WoW64 <> "" Then
-            DispArray(OSArchMaxMemory) = UninstallADSK16_5WoW64
-            InstallMode(OSArchMaxMemory) = "All Users"
+            DispArray(ProbeSlot) = UninstallADSK16_5WoW64
+            InstallMode(ProbeSlot) = "All Users"
             If DetectOSArch = "x86" Then
                 UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Microsoft\Windows\CurrentVersion\Uninstall\{4CA5F148-A11D-4D37-A2D3-CCFC671F113C}", "DisplayName", Nothing)
             Else
                 UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall\{4CA5F148-A11D-4D37-A2D3-CCFC671F113C}", "DisplayName", Nothing)
             End If
-            CreateLable(RelNo, OSArchMaxMemory, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
+            CreateLable(RelNo, ProbeSlot, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
             InstalledRel = InstalledRel + 1
         End If
-        OSArchMaxMemory = OSArchMaxMemory + 1
+        ProbeSlot = ProbeSlot + 1
 
         ' Read Cadence SPB 16.2 Update 6 Release Contents ( Uninstall {B4D762E1-F7EA-4BC0-8BDC-6D1A0B26E1B8} )
         ' i) Inside HKEY_CURRENT_USER Registry key.
@@ -224,24 +224,24 @@ Public Class Form1
 
         RelNo(1) = 16.2 ' 16.2.229  --> For SPB 16.2 Update 6 as it adds one more digit after "."
         If UninstallADSK16_2_6 <> "" Then
-            DispArray(OSArchMaxMemory) = UninstallADSK16_2_6
-            InstallMode(OSArchMaxMemory) = "Per-User"
+            DispArray(ProbeSlot) = UninstallADSK16_2_6
+            InstallMode(ProbeSlot) = "Per-User"
             UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Windows\CurrentVersion\Uninstall\{B4D762E1-F7EA-4BC0-8BDC-6D1A0B26E1B8}", "DisplayName", Nothing)
-            CreateLable(RelNo, OSArchMaxMemory, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
+            CreateLable(RelNo, ProbeSlot, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
             InstalledRel = InstalledRel + 1
         ElseIf UninstallADSK16_2_6WoW64 <> "" Then
-            DispArray(OSArchMaxMemory) = UninstallADSK16_2_6WoW64
-            InstallMode(OSArchMaxMemory) = "All Users"
+            DispArray(ProbeSlot) = UninstallADSK16_2_6WoW64
+            InstallMode(ProbeSlot) = "All Users"
             If DetectOSArch = "x86" Then
                 UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Microsoft\Windows\CurrentVersion\Uninstall\{B4D762E1-F7EA-4BC0-8BDC-6D1A0B26E1B8}", "DisplayName", Nothing)
             Else
                 UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall\{B4D762E1-F7EA-4BC0-8BDC-6D1A0B26E1B8}", "DisplayName", Nothing)
 
             End If
-            CreateLable(RelNo, OSArchMaxMemory, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
+            CreateLable(RelNo, ProbeSlot, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
             InstalledRel = InstalledRel + 1
         End If
-        OSArchMaxMemory = OSArchMaxMemory + 1
+        ProbeSlot = ProbeSlot + 1
 
         ' Read Cadence SPB 16.3 Update 4 Release Contents ( Uninstall {B1879705-7E0C-4785-A100-B8FCEAA038EF} )
         ' i) Inside HKEY_CURRENT_USER Registry key.
@@ -255,23 +255,23 @@ Public Class Form1
 
         RelNo(1) = 16.3
         If (UninstallADSK16_3_4) <> "" Then
-            DispArray(OSArchMaxMemory) = UninstallADSK16_3_4
-            InstallMode(OSArchMaxMemory) = "Per-User"
+            DispArray(ProbeSlot) = UninstallADSK16_3_4
+            InstallMode(ProbeSlot) = "Per-User"
             UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Windows\CurrentVersion\Uninstall\{B1879705-7E0C-4785-A100-B8FCEAA038EF}", "DisplayName", Nothing)
-            CreateLable(RelNo, OSArchMaxMemory, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
+            CreateLable(RelNo, ProbeSlot, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
             InstalledRel = InstalledRel + 1
         ElseIf Not UninstallADSK16_3_4WoW64 = "" Then
-            DispArray(OSArchMaxMemory) = UninstallADSK16_3_4WoW64
-            InstallMode(OSArchMaxMemory) = "All Users"
+            DispArray(ProbeSlot) = UninstallADSK16_3_4WoW64
+            InstallMode(ProbeSlot) = "All Users"
             If DetectOSArch = "x86" Then
                 UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Microsoft\Windows\CurrentVersion\Uninstall\{B1879705-7E0C-4785-A100-B8FCEAA038EF}", "DisplayName", Nothing)
             Else
                 UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall\{B1879705-7E0C-4785-A100-B8FCEAA038EF}", "DisplayName", Nothing)
             End If
-            CreateLable(RelNo, OSArchMaxMemory, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
+            CreateLable(RelNo, ProbeSlot, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
             InstalledRel = InstalledRel + 1
         End If
-        OSArchMaxMemory = OSArchMaxMemory + 1
+        ProbeSlot = ProbeSlot + 1
 
         ' Read Cadence SPB 16.4 Update 2 Release Contents ( {09AB0B35-9138-4765-900C-28FC4011058E} )
         ' i) Inside HKEY_CURRENT_USER Registry key.
@@ -287,24 +287,24 @@ Public Class Form1
 
         RelNo(1) = 16.5
         If UninstallADSK16_4_2 <> "" Then
-            DispArray(OSArchMaxMemory) = UninstallADSK16_4_2
-            InstallMode(OSArchMaxMemory) = "Per-User"
+            DispArray(ProbeSlot) = UninstallADSK16_4_2
+            InstallMode(ProbeSlot) = "Per-User"
             UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Windows\CurrentVersion\Uninstall\{09AB0B35-9138-4765-900C-28FC4011058E}", "DisplayName", Nothing)
-            CreateLable(RelNo, OSArchMaxMemory, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
+            CreateLable(RelNo, ProbeSlot, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
             InstalledRel = InstalledRel + 1
         ElseIf UninstallADSK16_4_2WoW64 <> "" Then
-            DispArray(OSArchMaxMemory) = UninstallADSK16_4_2WoW64
-            InstallMode(OSArchMaxMemory) = "All Users"
+            DispArray(ProbeSlot) = UninstallADSK16_4_2WoW64
+            InstallMode(ProbeSlot) = "All Users"
             If DetectOSArch = "x86" Then
                 UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Microsoft\Windows\CurrentVersion\Uninstall\{09AB0B35-9138-4765-900C-28FC4011058E}", "DisplayName", Nothing)
             Else
                 UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall\{09AB0B35-9138-4765-900C-28FC4011058E}", "DisplayName", Nothing)
 
             End If
-            CreateLable(RelNo, OSArchMaxMemory, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
+            CreateLable(RelNo, ProbeSlot, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
             InstalledRel = InstalledRel + 1
         End If
-        OSArchMaxMemory = OSArchMaxMemory + 1
+        ProbeSlot = ProbeSlot + 1
 
         ' Read Cadence SPB 16.5 Update 2 Release Contents( {12C79350-444D-48E0-B05C-1E610FF17F1A} )
         ' i) Inside HKEY_CURRENT_USER Registry key.
@@ -319,20 +319,20 @@ Public Class Form1
 
         RelNo(1) = 16.6
         If UninstallADSK16_5_2 <> "" Then
-            DispArray(OSArchMaxMemory) = UninstallADSK16_5_2
-            InstallMode(OSArchMaxMemory) = "Per-User"
+            DispArray(ProbeSlot) = UninstallADSK16_5_2
+            InstallMode(ProbeSlot) = "Per-User"
             UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Windows\CurrentVersion\Uninstall\{12C79350-444D-48E0-B05C-1E610FF17F1A}", "DisplayName", Nothing)
-            CreateLable(RelNo, OSArchMaxMemory, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
+            CreateLable(RelNo, ProbeSlot, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
             InstalledRel = InstalledRel + 1
         ElseIf UninstallADSK16_5_2WoW64 <> "" Then
-            DispArray(OSArchMaxMemory) = UninstallADSK16_5_2WoW64
-            InstallMode(OSArchMaxMemory) = "All Users"
+            DispArray(ProbeSlot) = UninstallADSK16_5_2WoW64
+            InstallMode(ProbeSlot) = "All Users"
             If DetectOSArch = "x86" Then
                 UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Microsoft\Windows\CurrentVersion\Uninstall\{12C79350-444D-48E0-B05C-1E610FF17F1A}", "DisplayName", Nothing)
             Else
                 UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall\{12C79350-444D-48E0-B05C-1E610FF17F1A}", "DisplayName", Nothing)
             End If
-            CreateLable(RelNo, OSArchMaxMemory, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
+            CreateLable(RelNo, ProbeSlot, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
             InstalledRel = InstalledRel + 1
         End If
         ' The notice appears only when no probe drew a row, so it never overlaps release rows.
@@ -358,15 +358,15 @@ Public Class Form1
         Me.Controls.Add(labelRelNo)
 
         ' declare new label for Version column
-        Dim label1 As New Windows.Forms.Label()
+        Dim labelVersion As New Windows.Forms.Label()
         ' The x positions 25, 225 and 420 put the three columns under the Release, Version and
         ' Installation Mode headers.
-        label1.Location = New Point(225, 24 + ((InstalledRel + 1) * 30))
-        label1.Size = New Size(99, 25)
+        labelVersion.Location = New Point(225, 24 + ((InstalledRel + 1) * 30))
+        labelVersion.Size = New Size(99, 25)
         ' RelCount is the probe slot, not the row number. The arrays must already hold this slot's
         ' version and mode before the call.
-        label1.Text = readValue(RelCount)
-        Me.Controls.Add(label1)
+        labelVersion.Text = readValue(RelCount)
+        Me.Controls.Add(labelVersion)
 
         ' declare new label for Installation Mode column
         Dim labelMode As New Windows.Forms.Label()
