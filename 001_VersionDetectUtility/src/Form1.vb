@@ -414,8 +414,6 @@ Public Class Form1
     End Sub
 
     Private Sub RefreshToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        Dim e1 As EventArgs
-        Dim sender1 As Object
         Try
             Dim ctlcollection As ControlCollection = Me.Controls
 
@@ -424,7 +422,7 @@ Public Class Form1
             Next
 
             Me.InitializeComponent()
-            Me.Form1_Load(sender1, e1)
+            Me.Form1_Load(Nothing, Nothing)
         Catch ex As Exception
             MsgBox(ex.ToString)
         End Try
@@ -438,8 +436,6 @@ Public Class Form1
     End Sub
 
     Private Sub RefreshToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RefreshToolStripMenuItem1.Click
-        Dim e1 As EventArgs
-        Dim sender1 As Object
         Try
             Dim ctlcollection As Control.ControlCollection = Me.Controls
 
@@ -455,8 +451,8 @@ Public Class Form1
             ' must be built again before the release rows are drawn under them.
             Me.InitializeComponent()
             ' Form1_Load resets InstalledRel to 0, so rows start again at the top. It never reads
-            ' sender or e, so passing unset values is enough.
-            Me.Form1_Load(sender1, e1)
+            ' sender or e, so Nothing is passed for both.
+            Me.Form1_Load(Nothing, Nothing)
         Catch ex As Exception
             ' Any exception during the rebuild is shown as text instead of ending the application.
             MsgBox(ex.ToString)
