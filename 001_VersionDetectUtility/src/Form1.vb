@@ -254,13 +254,13 @@ Public Class Form1
         End If
 
         RelNo(1) = 16.3
-        If (UninstallADSK16_3_4) <> "" Then
+        If UninstallADSK16_3_4 <> "" Then
             DispArray(ProbeSlot) = UninstallADSK16_3_4
             InstallMode(ProbeSlot) = "Per-User"
             UninstallADSKDispName = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Windows\CurrentVersion\Uninstall\{B1879705-7E0C-4785-A100-B8FCEAA038EF}", "DisplayName", Nothing)
             CreateLable(RelNo, ProbeSlot, InstalledRel, DispArray, InstallMode, UninstallADSKDispName)
             InstalledRel = InstalledRel + 1
-        ElseIf Not UninstallADSK16_3_4WoW64 = "" Then
+        ElseIf UninstallADSK16_3_4WoW64 <> "" Then
             DispArray(ProbeSlot) = UninstallADSK16_3_4WoW64
             InstallMode(ProbeSlot) = "All Users"
             If DetectOSArch = "x86" Then
