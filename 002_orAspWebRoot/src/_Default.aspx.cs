@@ -34,8 +34,8 @@ namespace orAspWebRoot
             return;
         }
 
-        string methodLabel = (string)Request["methodLabel"];
-        string methodParam = (string)Request["methodParams"];
+        string methodLabel = Request["methodLabel"];
+        string methodParam = Request["methodParams"];
 
         Logger.Log(Logger.LogSeverity.Regular, "Request received from client: "
                 + Session.SessionID
