@@ -253,10 +253,10 @@ namespace orAspWebRoot.Tcl
             strChannelOut, "w+", Convert.ToInt32("644", 8));
             if (channelOut != IntPtr.Zero)
             {
-                Tcl_Interface.Tcl_SetChannelOption((IntPtr)0, channelOut, "-blocking", "off");
-                Tcl_Interface.Tcl_SetChannelOption((IntPtr)0, channelOut, "-translation", "lf");
-                Tcl_Interface.Tcl_SetChannelOption((IntPtr)0, channelOut, "-buffering", "none");
-                Tcl_Interface.Tcl_SetChannelOption((IntPtr)0, channelOut, "-encoding", "identity");
+                Tcl_Interface.Tcl_SetChannelOption(IntPtr.Zero, channelOut, "-blocking", "off");
+                Tcl_Interface.Tcl_SetChannelOption(IntPtr.Zero, channelOut, "-translation", "lf");
+                Tcl_Interface.Tcl_SetChannelOption(IntPtr.Zero, channelOut, "-buffering", "none");
+                Tcl_Interface.Tcl_SetChannelOption(IntPtr.Zero, channelOut, "-encoding", "identity");
                 Tcl_Interface.Tcl_RegisterChannel(mTclInterp, channelOut);
                 Tcl_Interface.Tcl_SetStdChannel(channelOut, 4); // 4: TCL_STDOUT
                 mChannelOut = channelOut;
@@ -273,10 +273,10 @@ namespace orAspWebRoot.Tcl
             strChannelErr, "w+", Convert.ToInt32("644", 8));
             if (channelErr != IntPtr.Zero)
             {
-                Tcl_Interface.Tcl_SetChannelOption((IntPtr)0, channelErr, "-blocking", "off");
-                Tcl_Interface.Tcl_SetChannelOption((IntPtr)0, channelErr, "-translation", "lf");
-                Tcl_Interface.Tcl_SetChannelOption((IntPtr)0, channelErr, "-buffering", "none");
-                Tcl_Interface.Tcl_SetChannelOption((IntPtr)0, channelErr, "-encoding", "identity");
+                Tcl_Interface.Tcl_SetChannelOption(IntPtr.Zero, channelErr, "-blocking", "off");
+                Tcl_Interface.Tcl_SetChannelOption(IntPtr.Zero, channelErr, "-translation", "lf");
+                Tcl_Interface.Tcl_SetChannelOption(IntPtr.Zero, channelErr, "-buffering", "none");
+                Tcl_Interface.Tcl_SetChannelOption(IntPtr.Zero, channelErr, "-encoding", "identity");
                 Tcl_Interface.Tcl_RegisterChannel(mTclInterp, channelErr);
                 Tcl_Interface.Tcl_SetStdChannel(channelErr, 8); // 8: TCL_STDERR
                 mChannelErr = channelErr;
