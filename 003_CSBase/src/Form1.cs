@@ -102,7 +102,6 @@ namespace CS_Base
 
             foreach (CrystalDecisions.CrystalReports.Engine.Table crTable in crTables)
             {
-                string tableName = crTable.Name;
                 totalTable++;
             }
 
