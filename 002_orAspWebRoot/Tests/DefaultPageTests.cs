@@ -6,6 +6,8 @@ using Xunit;
 namespace orAspWebRoot.Tests
 {
     /// <summary>The application as the host joins it, with the shipped settings.</summary>
+    /// <remarks>Every hosted copy of the site shares the one process environment (CDSROOT), so the classes run one after another.</remarks>
+    [Collection("Site")]
     public class DefaultPageTests : IClassFixture<DefaultPageTests.Started>
     {
         public class Started
@@ -94,6 +96,7 @@ namespace orAspWebRoot.Tests
         }
     }
 
+    [Collection("Site")]
     public class ServerLifeTests
     {
         [Fact]
